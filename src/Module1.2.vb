@@ -4,7 +4,7 @@ Imports System.Runtime.InteropServices.ComTypes
 Imports System.Threading
 Imports Windows.Storage
 
-Module Module1
+Partial Module Module1
 
     Public Async Function ConvertToWavAsyncTest(sourceFileUri As String) As Task(Of String)
         ' FileMode.Create overwrites any existing output.wav.

@@ -1,7 +1,7 @@
 Imports System.Runtime.InteropServices
 Imports System.IO
 
-Module Module1
+Partial Module Module1
 
     <MTAThread>
     Sub Main()
@@ -36,10 +36,6 @@ Module Module1
             Await ConvertToWavAsync(src_url, wavStream)
         End Using
         Return wavName
-    End Function
-
-    Public Async Function ConvertToWavAsync(source As String, dest As Stream) As Task
-        ' use a Win8 MediaFoundation wrapper https://msdn.microsoft.com/en-us/library/windows/desktop/mt592614%28v=vs.85%29.aspx
     End Function
 
     Public Async Function TestFromWin8Async() As Task

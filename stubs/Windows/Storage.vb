@@ -1,0 +1,34 @@
+' Stand-in for the Windows Runtime's Windows.Storage, which only a Windows app package has: the
+' app's local folder is LocalState in the current directory. Only what ConvertToWavAsyncTest_AppX calls.
+Imports System.IO
+
+Public Enum CreationCollisionOption
+    ReplaceExisting = 1
+End Enum
+
+Public NotInheritable Class ApplicationData
+
+    Public Shared ReadOnly Property Current As New ApplicationData()
+
+    Public ReadOnly Property LocalFolder As New StorageFolder()
+
+End Class
+
+Public NotInheritable Class StorageFolder
+
+    Public Function CreateFileAsync(desiredName As String, options As CreationCollisionOption) As Task(Of StorageFile)
+        Return Task.FromResult(New StorageFile With {.Path = Path.Combine(Directory.CreateDirectory("LocalState").FullName, desiredName)})
+    End Function
+
+End Class
+
+Public NotInheritable Class StorageFile
+
+    Public Property Path As String
+
+    ' A new stream over the file, which replaces it.
+    Public Function OpenStreamForWriteAsync() As Task(Of Stream)
+        Return Task.FromResult(Of Stream)(New FileStream(Path, FileMode.Create))
+    End Function
+
+End Class
