@@ -1,0 +1,10 @@
+# Builds the Media Foundation stand-in, then the program and its tests, which load it from stubs/mf.
+MF := stubs/mf
+export LD_LIBRARY_PATH := $(CURDIR)/$(MF)$(if $(LD_LIBRARY_PATH),:$(LD_LIBRARY_PATH))
+
+.PHONY: test
+test: $(MF)/libmfplat.so $(MF)/libmfreadwrite.so
+	dotnet test tests
+
+$(MF)/%.so: $(MF)/mf.c
+	gcc -shared -fPIC -O2 -Wall -o $@ $<
