@@ -1,6 +1,6 @@
-# Builds the Media Foundation stand-in, then the program and its tests, which load it from stubs/mf.
+# Builds the Media Foundation stand-in, then the program and its tests, with the stand-ins on hand.
 MF := stubs/mf
-export LD_LIBRARY_PATH := $(CURDIR)/$(MF)$(if $(LD_LIBRARY_PATH),:$(LD_LIBRARY_PATH))
+export LD_LIBRARY_PATH := $(CURDIR)/$(MF):$(LD_LIBRARY_PATH)
 
 .PHONY: test
 test: $(MF)/libmfplat.so $(MF)/libmfreadwrite.so

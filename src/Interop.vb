@@ -1,6 +1,6 @@
 Imports System.Runtime.InteropServices
 
-' Media Foundation as ConvertToWavAsync calls it. A parameterless member holds the vtable slot of an uncalled method.
+' Media Foundation as ConvertToWavAsync calls it; a parameterless member holds an uncalled method's vtable slot.
 Public Class Interop
 
     Public Const MF_VERSION As Integer = &H20070
@@ -34,7 +34,7 @@ Public Class Interop
     End Sub
 
     <DllImport("mfplat.dll", PreserveSig:=False)>
-    Public Shared Sub MFCreateWaveFormatExFromMFMediaType(pMFType As IMFMediaType, <Out> ByRef ppWF As IntPtr, <Out> ByRef pcbSize As Integer, Flags As MFWaveFormatExConvertFlags)
+    Public Shared Sub MFCreateWaveFormatExFromMFMediaType(pMFType As IMFMediaType, ByRef ppWF As IntPtr, ByRef pcbSize As Integer, Flags As MFWaveFormatExConvertFlags)
     End Sub
 
     <DllImport("mfreadwrite.dll", CharSet:=CharSet.Unicode, PreserveSig:=False)>
@@ -49,7 +49,7 @@ Public Class Interop
         Sub GetCurrentMediaType(dwStreamIndex As Integer, <Out> ByRef ppMediaType As IMFMediaType)
         Sub SetCurrentMediaType(dwStreamIndex As Integer, pdwReserved As IntPtr, pMediaType As IMFMediaType)
         Sub SetCurrentPosition()
-        Sub ReadSample(dwStreamIndex As Integer, dwControlFlags As Integer, <Out> ByRef pdwActualStreamIndex As Integer, <Out> ByRef pdwStreamFlags As Integer, <Out> ByRef pllTimestamp As Long, <Out> ByRef ppSample As IMFSample)
+        Sub ReadSample(dwStreamIndex As Integer, dwControlFlags As Integer, ByRef pdwActualStreamIndex As Integer, ByRef pdwStreamFlags As Integer, ByRef pllTimestamp As Long, <Out> ByRef ppSample As IMFSample)
     End Interface
 
     <ComImport, Guid("44ae0fa8-ea31-4109-8d2e-4cae4997c555"), InterfaceType(ComInterfaceType.InterfaceIsIUnknown)>
@@ -58,7 +58,7 @@ Public Class Interop
         Sub GetItemType()
         Sub CompareItem()
         Sub Compare()
-        Sub GetUINT32(ByRef guidKey As Guid, <Out> ByRef punValue As UInt32)
+        Sub GetUINT32(ByRef guidKey As Guid, ByRef punValue As UInt32)
         Sub GetUINT64()
         Sub GetDouble()
         Sub GetGUID()
@@ -123,7 +123,7 @@ Public Class Interop
 
     <ComImport, Guid("045fa593-8799-42b8-bc8d-8968c6453507"), InterfaceType(ComInterfaceType.InterfaceIsIUnknown)>
     Public Interface IMFMediaBuffer
-        Sub Lock(<Out> ByRef ppbBuffer As IntPtr, <Out> ByRef pcbMaxLength As Integer, <Out> ByRef pcbCurrentLength As Integer)
+        Sub Lock(ByRef ppbBuffer As IntPtr, ByRef pcbMaxLength As Integer, ByRef pcbCurrentLength As Integer)
         Sub Unlock()
     End Interface
 

@@ -1,5 +1,5 @@
-' Stand-in for the Windows Runtime's Windows.Storage, which only a Windows app package has: the
-' app's local folder is LocalState in the current directory. Only what ConvertToWavAsyncTest_AppX calls.
+' Stand-in for the Windows Runtime's Windows.Storage, which only a Windows app package has, with what
+' ConvertToWavAsyncTest_AppX calls: the app's local folder is LocalState in the current directory.
 Imports System.IO
 
 Public Enum CreationCollisionOption
@@ -26,7 +26,6 @@ Public NotInheritable Class StorageFile
 
     Public Property Path As String
 
-    ' A new stream over the file, which replaces it.
     Public Function OpenStreamForWriteAsync() As Task(Of Stream)
         Return Task.FromResult(Of Stream)(New FileStream(Path, FileMode.Create))
     End Function

@@ -1,6 +1,5 @@
-/* Stand-in for Windows Media Foundation (mfplat.dll, mfreadwrite.dll), which only Windows has.
- * Built as libmfplat.so and libmfreadwrite.so for Mono's DllImports, with only the calls that
- * ConvertToWavAsync makes; its Source Reader hands the decoding to ffmpeg. */
+/* Stand-in for Windows Media Foundation (mfplat.dll, mfreadwrite.dll): the calls that
+ * ConvertToWavAsync makes, as native COM objects for Mono; ffmpeg does the decoding. */
 #include <iconv.h>
 #include <stdint.h>
 #include <stdio.h>
@@ -12,13 +11,12 @@
 typedef int32_t HRESULT;
 typedef struct { uint32_t d1; uint16_t d2, d3; uint8_t d4[8]; } GUID;
 
-#define E_NOTIMPL ((HRESULT)0x80004001)
-#define E_NOINTERFACE ((HRESULT)0x80004002)
-#define E_OUTOFMEMORY ((HRESULT)0x8007000E)
-#define ERROR_FILE_NOT_FOUND ((HRESULT)0x80070002)
-#define MF_E_INVALIDMEDIATYPE ((HRESULT)0xC00D36B4)
-#define MF_E_UNSUPPORTED_BYTESTREAM_TYPE ((HRESULT)0xC00D36C4)
-#define MF_E_ATTRIBUTENOTFOUND ((HRESULT)0xC00D36E6)
+#define E_NOTIMPL 0x80004001
+#define E_NOINTERFACE 0x80004002
+#define ERROR_FILE_NOT_FOUND 0x80070002
+#define MF_E_INVALIDMEDIATYPE 0xC00D36B4
+#define MF_E_UNSUPPORTED_BYTESTREAM_TYPE 0xC00D36C4
+#define MF_E_ATTRIBUTENOTFOUND 0xC00D36E6
 #define MF_SOURCE_READERF_ENDOFSTREAM 2
 #define SAMPLE_BYTES 4096
 
@@ -53,11 +51,11 @@ static int is(const GUID *g, const char *text)
 }
 
 /* A COM object: its vtable, then the count that Release frees it at. */
-typedef struct Object {
+typedef struct {
 	void **vtbl;
 	long refs;
 	const char *iid;
-	void (*destroy)(struct Object *self);
+	FILE *pipe; /* a Source Reader's decoder, until its end */
 } Object;
 
 static HRESULT QueryInterface(Object *self, const GUID *iid, void **out)
@@ -75,8 +73,8 @@ static unsigned long Release(Object *self)
 {
 	if (--self->refs)
 		return self->refs;
-	if (self->destroy)
-		self->destroy(self);
+	if (self->pipe)
+		pclose(self->pipe);
 	free(self);
 	return 0;
 }
@@ -90,69 +88,46 @@ static void *create(size_t size, void **vtbl, const char *iid)
 	return o;
 }
 
-/* IMFMediaType: GUID keys, each with a GUID or a UINT32 (in value.d1). */
-typedef struct {
-	GUID key, value;
-	int is_guid;
-} Attribute;
-
+/* IMFMediaType: GUID keys, each with a GUID or a UINT32 (in d1). */
 typedef struct {
 	Object base;
 	int count;
-	Attribute items[16];
+	struct { GUID key, value; } items[16];
 } MediaType;
 
-static Attribute *find(MediaType *t, const GUID *key, int add)
+static GUID *find(MediaType *t, GUID key, int add)
 {
 	for (int i = 0; i < t->count; i++)
-		if (!memcmp(&t->items[i].key, key, sizeof(GUID)))
-			return &t->items[i];
-	return add && t->count < 16 ? &t->items[t->count++] : NULL;
+		if (!memcmp(&t->items[i].key, &key, sizeof key))
+			return &t->items[i].value;
+	if (!add)
+		return NULL;
+	t->items[t->count].key = key;
+	return &t->items[t->count++].value;
 }
 
 static HRESULT GetUINT32(MediaType *t, const GUID *key, uint32_t *value)
 {
-	Attribute *a = find(t, key, 0);
-	if (!a || a->is_guid)
+	GUID *v = find(t, *key, 0);
+	if (!v)
 		return MF_E_ATTRIBUTENOTFOUND;
-	*value = a->value.d1;
+	*value = v->d1;
 	return 0;
 }
 
-static HRESULT put(MediaType *t, const GUID *key, GUID value, int is_guid)
+static HRESULT SetUINT32(MediaType *t, const GUID *key, uint32_t value)
 {
-	Attribute *a = find(t, key, 1);
-	if (!a)
-		return E_OUTOFMEMORY;
-	*a = (Attribute){*key, value, is_guid};
+	*find(t, *key, 1) = (GUID){value};
 	return 0;
 }
 
-static HRESULT SetUINT32(MediaType *t, const GUID *key, uint32_t value) { return put(t, key, (GUID){value}, 0); }
-
-static HRESULT SetGUID(MediaType *t, const GUID *key, const GUID *value) { return put(t, key, *value, 1); }
-
-/* The stand-in's own use, by the key's text: a missing UINT32 reads as 0. */
-static uint32_t get(MediaType *t, const char *key)
+static HRESULT SetGUID(MediaType *t, const GUID *key, const GUID *value)
 {
-	GUID k = guid(key);
-	uint32_t value = 0;
-	GetUINT32(t, &k, &value);
-	return value;
+	*find(t, *key, 1) = *value;
+	return 0;
 }
 
-static int has(MediaType *t, const char *key, const char *value)
-{
-	GUID k = guid(key);
-	Attribute *a = find(t, &k, 0);
-	return a && a->is_guid && is(&a->value, value);
-}
-
-static void set(MediaType *t, const char *key, uint32_t value)
-{
-	GUID k = guid(key);
-	SetUINT32(t, &k, value);
-}
+static GUID *at(MediaType *t, const char *key) { return find(t, guid(key), 1); }
 
 /* IUnknown, then IMFAttributes up to SetGUID. */
 static void *media_type_vtbl[25] = {QueryInterface, AddRef, Release, [3 ... 23] = NotImplemented,
@@ -180,9 +155,9 @@ typedef struct {
 HRESULT MFCreateWaveFormatExFromMFMediaType(MediaType *t, WAVEFORMATEX **format, uint32_t *size, uint32_t flags)
 {
 	*format = malloc(sizeof(WAVEFORMATEX));
-	**format = (WAVEFORMATEX){1, get(t, MF_MT_AUDIO_NUM_CHANNELS), get(t, MF_MT_AUDIO_SAMPLES_PER_SECOND),
-				  get(t, MF_MT_AUDIO_AVG_BYTES_PER_SECOND), get(t, MF_MT_AUDIO_BLOCK_ALIGNMENT),
-				  get(t, MF_MT_AUDIO_BITS_PER_SAMPLE), 0};
+	**format = (WAVEFORMATEX){1, at(t, MF_MT_AUDIO_NUM_CHANNELS)->d1, at(t, MF_MT_AUDIO_SAMPLES_PER_SECOND)->d1,
+				  at(t, MF_MT_AUDIO_AVG_BYTES_PER_SECOND)->d1, at(t, MF_MT_AUDIO_BLOCK_ALIGNMENT)->d1,
+				  at(t, MF_MT_AUDIO_BITS_PER_SAMPLE)->d1, 0};
 	*size = sizeof(WAVEFORMATEX);
 	return 0;
 }
@@ -197,10 +172,8 @@ typedef struct {
 static HRESULT Lock(Chunk *b, uint8_t **data, uint32_t *max_length, uint32_t *length)
 {
 	*data = b->data;
-	if (max_length)
-		*max_length = SAMPLE_BYTES;
-	if (length)
-		*length = b->length;
+	*max_length = SAMPLE_BYTES;
+	*length = b->length;
 	return 0;
 }
 
@@ -222,51 +195,49 @@ static void *sample_vtbl[42] = {QueryInterface, AddRef, Release, [3 ... 40] = No
 /* IMFSourceReader: ffmpeg decodes the file, started at the first ReadSample. */
 typedef struct {
 	Object base;
-	char *path;
 	MediaType type;
 	uint32_t channels, rate;
-	FILE *pipe;
 	uint64_t frames;
+	char path[];
 } SourceReader;
 
 static HRESULT SetStreamSelection(SourceReader *r, uint32_t stream, int selected) { return 0; }
 
 static HRESULT SetCurrentMediaType(SourceReader *r, uint32_t stream, uint32_t *reserved, MediaType *t)
 {
-	if (!has(t, MF_MT_MAJOR_TYPE, MFMediaType_Audio) || !has(t, MF_MT_SUBTYPE, MFAudioFormat_PCM) ||
-	    get(t, MF_MT_AUDIO_BITS_PER_SAMPLE) != 16)
+	if (!is(at(t, MF_MT_MAJOR_TYPE), MFMediaType_Audio) || !is(at(t, MF_MT_SUBTYPE), MFAudioFormat_PCM) ||
+	    at(t, MF_MT_AUDIO_BITS_PER_SAMPLE)->d1 != 16)
 		return MF_E_INVALIDMEDIATYPE;
 	r->type = *t;
-	r->channels = get(t, MF_MT_AUDIO_NUM_CHANNELS);
-	r->rate = get(t, MF_MT_AUDIO_SAMPLES_PER_SECOND);
+	r->channels = at(t, MF_MT_AUDIO_NUM_CHANNELS)->d1;
+	r->rate = at(t, MF_MT_AUDIO_SAMPLES_PER_SECOND)->d1;
 	return 0;
 }
 
-/* A copy of the type set, with its block alignment and average bytes per second. */
 static HRESULT GetCurrentMediaType(SourceReader *r, uint32_t stream, MediaType **out)
 {
 	*out = malloc(sizeof(MediaType));
 	**out = r->type;
 	(*out)->base.refs = 1;
-	set(*out, MF_MT_AUDIO_BLOCK_ALIGNMENT, r->channels * 2);
-	set(*out, MF_MT_AUDIO_AVG_BYTES_PER_SECOND, r->rate * r->channels * 2);
+	at(*out, MF_MT_AUDIO_BLOCK_ALIGNMENT)->d1 = r->channels * 2;
+	at(*out, MF_MT_AUDIO_AVG_BYTES_PER_SECOND)->d1 = r->rate * r->channels * 2;
 	return 0;
 }
 
 static HRESULT ReadSample(SourceReader *r, uint32_t stream, uint32_t control, uint32_t *actual,
 			  uint32_t *flags, int64_t *timestamp, Chunk **sample)
 {
-	if (!r->pipe) {
+	if (!r->base.pipe) {
 		/* The path goes to the shell in single quotes, a quote in it as '\''. */
 		char *command = malloc(4 * strlen(r->path) + 99), *p = stpcpy(command, "ffmpeg -nostdin -v error -i '");
 		for (char *c = r->path; *c; c++)
 			p = *c == '\'' ? stpcpy(p, "'\\''") : (*p = *c, p + 1);
 		sprintf(p, "' -f s16le -ac %u -ar %u -", r->channels, r->rate);
-		r->pipe = popen(command, "r");
+		r->base.pipe = popen(command, "r");
 		free(command);
 	}
 	Chunk *s = create(sizeof(Chunk), sample_vtbl, IID_IMFSample);
-	s->length = fread(s->data, 1, SAMPLE_BYTES, r->pipe);
+	s->length = fread(s->data, 1, SAMPLE_BYTES, r->base.pipe);
 	if (actual)
 		*actual = 0;
 	if (timestamp)
@@ -278,20 +249,12 @@ static HRESULT ReadSample(SourceReader *r, uint32_t stream, uint32_t control, ui
 		return 0;
 	Release(&s->base);
 	*sample = NULL;
-	int status = pclose(r->pipe);
-	r->pipe = NULL;
+	int status = pclose(r->base.pipe);
+	r->base.pipe = NULL;
 	if (!WIFEXITED(status) || WEXITSTATUS(status))
 		return MF_E_UNSUPPORTED_BYTESTREAM_TYPE;
 	*flags = MF_SOURCE_READERF_ENDOFSTREAM;
 	return 0;
-}
-
-static void destroy_reader(Object *self)
-{
-	SourceReader *r = (SourceReader *)self;
-	if (r->pipe)
-		pclose(r->pipe);
-	free(r->path);
 }
 
 static void *source_reader_vtbl[10] = {QueryInterface, AddRef, Release, NotImplemented, SetStreamSelection,
@@ -303,18 +266,17 @@ HRESULT MFCreateSourceReaderFromURL(const uint16_t *url, void *attributes, Sourc
 	size_t n = 0;
 	while (url[n])
 		n++;
-	char *in = (char *)url, *path = calloc(3 * n + 1, 1), *p = path;
+	SourceReader *r = create(sizeof(SourceReader) + 3 * n + 1, source_reader_vtbl, IID_IMFSourceReader);
+	char *in = (char *)url, *path = r->path, *p = path;
 	iconv_t utf8 = iconv_open("UTF-8", "UTF-16LE");
 	iconv(utf8, &in, &(size_t){2 * n}, &p, &(size_t){3 * n});
 	iconv_close(utf8);
-	if (!strncmp(path, "file:///", 8))
-		memmove(path, path + 7, strlen(path + 7) + 1);
+	size_t skip = !strncmp(path, "file:///", 8) ? 7 : 0;
+	memmove(path, path + skip, strlen(path + skip) + 1);
 	if (access(path, R_OK)) {
-		free(path);
+		free(r);
 		return ERROR_FILE_NOT_FOUND;
 	}
-	*out = create(sizeof(SourceReader), source_reader_vtbl, IID_IMFSourceReader);
-	(*out)->base.destroy = destroy_reader;
-	(*out)->path = path;
+	*out = r;
 	return 0;
 }
