@@ -23,14 +23,17 @@ Public Class Module1Tests
     End Function
 
     <Fact>
-    Public Async Function WritesWavBesideSourceAndReturnsItsPath() As Task
-        Dim folder = FolderWith("Pierne.wma")
+    Public Sub MainWritesAndPrintsWavBesideEachInput()
+        Directory.SetCurrentDirectory(FolderWith("Toccata.mp3", "Pierne.wma"))
+        Dim output As New StringWriter()
+        Console.SetOut(output)
+        Module1.Main()
 
-        Dim wavName = Await Module1.TestFromConsoleAsync(Path.Combine(folder, "Pierne.wma"))
-
-        Assert.Equal(Path.Combine(folder, "Pierne.wav"), wavName)
-        CheckWhole(File.ReadAllBytes(wavName))
-    End Function
+        For Each name In {"Toccata.wav", "Pierne.wav"}
+            Assert.Contains(Path.GetFullPath(name), output.ToString())
+            CheckWhole(File.ReadAllBytes(name))
+        Next
+    End Sub
 
     ' Asserts a whole 16-bit stereo 44.1 kHz WAV with an 18-byte fmt chunk, not silence; returns its data size.
     Private Shared Function CheckWhole(wav As Byte()) As Integer
