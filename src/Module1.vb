@@ -43,7 +43,9 @@ Partial Module Module1
         ' if using WinRT + file picker, we get a StorageFile instead file name
         ' but as a console app, no file pickers in Win8
         ' this is the "ready to go" block that works on Win 8.1
-        Await ConvertToWavAsync(sourceURL, (New FileStream("Toccata.wav", FileMode.Create))) ' note FileMode!
+        Using wavStream As New FileStream("Toccata.wav", FileMode.Create) ' note FileMode!
+            Await ConvertToWavAsync(sourceURL, wavStream)
+        End Using
     End Function
 
 End Module

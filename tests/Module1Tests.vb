@@ -35,6 +35,26 @@ Public Class Module1Tests
         Next
     End Sub
 
+    <Fact>
+    Public Async Function TestFromWin8AsyncWritesWholeWav() As Task
+        Directory.SetCurrentDirectory(FolderWith("Toccata.mp3"))
+        Await Module1.TestFromWin8Async()
+        CheckWhole(File.ReadAllBytes("Toccata.wav"))
+    End Function
+
+    <Fact>
+    Public Async Function ConvertToWavAsyncTestWritesWholeWavAtReturnedPath() As Task
+        Directory.SetCurrentDirectory(FolderWith("Toccata.mp3"))
+        CheckWhole(File.ReadAllBytes(Await Module1.ConvertToWavAsyncTest("Toccata.mp3")))
+    End Function
+
+    <Fact>
+    Public Async Function ConvertToWavAsyncTestAppXWritesWholeWavInLocalFolder() As Task
+        Directory.SetCurrentDirectory(FolderWith("Toccata.mp3"))
+        Await Module1.ConvertToWavAsyncTest_AppX()
+        CheckWhole(File.ReadAllBytes("LocalState/output.wav"))
+    End Function
+
     ' Asserts a whole 16-bit stereo 44.1 kHz WAV with an 18-byte fmt chunk, not silence; returns its data size.
     Private Shared Function CheckWhole(wav As Byte()) As Integer
         Assert.Equal("RIFF", Text.Encoding.ASCII.GetString(wav, 0, 4))

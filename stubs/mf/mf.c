@@ -260,7 +260,8 @@ static HRESULT ReadSample(SourceReader *r, uint32_t stream, uint32_t control, ui
 static void *source_reader_vtbl[10] = {QueryInterface, AddRef, Release, NotImplemented, SetStreamSelection,
 				       NotImplemented, GetCurrentMediaType, SetCurrentMediaType, NotImplemented, ReadSample};
 
-/* The URL, in UTF-16, is a path or a file:/// URL. */
+/* The URL, in UTF-16, is a path, a file:/// URL, or an ms-appx:/// URL into the app package's
+ * folder, which is the current directory. */
 HRESULT MFCreateSourceReaderFromURL(const uint16_t *url, void *attributes, SourceReader **out)
 {
 	size_t n = 0;
@@ -271,7 +272,7 @@ HRESULT MFCreateSourceReaderFromURL(const uint16_t *url, void *attributes, Sourc
 	iconv_t utf8 = iconv_open("UTF-8", "UTF-16LE");
 	iconv(utf8, &in, &(size_t){2 * n}, &p, &(size_t){3 * n});
 	iconv_close(utf8);
-	size_t skip = !strncmp(path, "file:///", 8) ? 7 : 0;
+	size_t skip = !strncmp(path, "file:///", 8) ? 7 : !strncmp(path, "ms-appx:///", 11) ? 11 : 0;
 	memmove(path, path + skip, strlen(path + skip) + 1);
 	if (access(path, R_OK)) {
 		free(r);
