@@ -1,4 +1,3 @@
-# Builds the Media Foundation stand-in, then the program and its tests, with the stand-ins on hand.
 MF := stubs/mf
 export LD_LIBRARY_PATH := $(CURDIR)/$(MF):$(LD_LIBRARY_PATH)
 export PATH := $(CURDIR)/stubs:$(PATH)

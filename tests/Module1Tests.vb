@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Xunit
 
-' One class, so that the tests that make a new temporary folder the current one run one at a time.
+' One class, so that the tests that change the current folder run one at a time.
 Public Class Module1Tests
 
     <Fact>

@@ -197,7 +197,6 @@ typedef struct {
 	Object base;
 	MediaType type;
 	uint32_t channels, rate;
-	uint64_t frames;
 	char path[];
 } SourceReader;
 
@@ -238,11 +237,6 @@ static HRESULT ReadSample(SourceReader *r, uint32_t stream, uint32_t control, ui
 	}
 	Chunk *s = create(sizeof(Chunk), sample_vtbl, IID_IMFSample);
 	s->length = fread(s->data, 1, SAMPLE_BYTES, r->base.pipe);
-	if (actual)
-		*actual = 0;
-	if (timestamp)
-		*timestamp = r->frames * 10000000 / r->rate;
-	r->frames += s->length / (r->channels * 2);
 	*flags = 0;
 	*sample = s;
 	if (s->length)
