@@ -11,7 +11,7 @@ Partial Module Module1
         Dim wavSourceName = TestFromConsoleAsync("Toccata.mp3").GetAwaiter().GetResult()
         Console.WriteLine(wavSourceName)
         ' now play the WAV file using Windows Media Player
-        Using lplayer As Process = Process.Start("wmplayer.exe", wavSourceName)
+        Using lplayer As Process = Process.Start("wmplayer.exe", """" & wavSourceName & """")
             ' Wait for the player to close, so the second conversion starts only after the first
             ' file has been heard.
             lplayer.WaitForExit()
@@ -21,7 +21,7 @@ Partial Module Module1
         wavSourceName2 = TestFromConsoleAsync("Pierne.wma").GetAwaiter().GetResult()
         Console.WriteLine(wavSourceName2)
         ' now play the WAV file using Windows Media Player
-        Using lplayer As Process = Process.Start("wmplayer.exe", wavSourceName2)
+        Using lplayer As Process = Process.Start("wmplayer.exe", """" & wavSourceName2 & """")
             lplayer.WaitForExit()
         End Using
     End Sub
