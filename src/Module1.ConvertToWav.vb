@@ -31,7 +31,7 @@ Partial Module Module1
     ''' </summary>
     Public Async Function ConvertToWavAsync(sourceFileUri As String, destinationStream As Stream) As Task
 
-        ' 1. MediaFondation 開始
+        ' 1. MediaFoundation 開始
         Interop.MFStartup(Interop.MF_VERSION, 0)
 
         ' 2. SourceReader 取得
