@@ -106,10 +106,10 @@ Partial Module Module1
 
             ' 7 リーダーからの読み出し・書き込み開始
             ' ヘッダの総サイズ
-            Dim dwMusicSize As Integer = WavFileHeader.Length + dwWavInputFormatSize + WavDataHeader.Length
+            Dim dwHeaderSize As Integer = WavFileHeader.Length + dwWavInputFormatSize + WavDataHeader.Length
             ' デコード後の総サイズ,WAVデータサイズ
             Dim dwWavSize As Integer = Nothing
-            Dim dwMp3ToWavSize As Integer
+            Dim dwRiffSize As Integer
 
             While (True)
                 Dim pSample As Interop.IMFSample = Nothing
@@ -133,11 +133,11 @@ Partial Module Module1
                 ' The pointer is valid only until Unlock, so the bytes are copied first.
                 pMediaBuffer.Lock(pbBuffer, Nothing, cbCurrentLength)
 
-                Dim aacBuffer(cbCurrentLength - 1) As Byte
-                Marshal.Copy(pbBuffer, aacBuffer, 0, cbCurrentLength)
+                Dim pcmBuffer(cbCurrentLength - 1) As Byte
+                Marshal.Copy(pbBuffer, pcmBuffer, 0, cbCurrentLength)
 
                 ' ソースのライトサンプルの書き込み
-                Await destinationStream.WriteAsync(aacBuffer, 0, cbCurrentLength)
+                Await destinationStream.WriteAsync(pcmBuffer, 0, cbCurrentLength)
 
                 dwWavSize += cbCurrentLength
                 pMediaBuffer.Unlock()
@@ -152,15 +152,15 @@ Partial Module Module1
             End While
 
             ' 8 終了
-            dwMp3ToWavSize = dwMusicSize + dwWavSize - 8
+            dwRiffSize = dwHeaderSize + dwWavSize - 8
             ' The RIFF size at offset 4 is the file length minus 8 and can only be known after
             ' decoding, so the stream must be seekable. With an 18-byte format and 1000 data bytes,
             ' the header is 20 + 18 + 8 = 46 bytes and the field is 46 + 1000 - 8 = 1038.
             destinationStream.Seek(4, SeekOrigin.Begin)
-            Await destinationStream.WriteAsync(BitConverter.GetBytes(dwMp3ToWavSize), 0, 4)
+            Await destinationStream.WriteAsync(BitConverter.GetBytes(dwRiffSize), 0, 4)
 
-            'dwMusicSize-4の位置にデータブロックのbyteサイズ
-            destinationStream.Seek(dwMusicSize - 4, SeekOrigin.Begin)
+            'dwHeaderSize-4の位置にデータブロックのbyteサイズ
+            destinationStream.Seek(dwHeaderSize - 4, SeekOrigin.Begin)
             ' The data chunk size sits in the last four bytes of the header, just after "data".
             Await destinationStream.WriteAsync(BitConverter.GetBytes(dwWavSize), 0, 4)
         Finally
