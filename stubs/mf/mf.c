@@ -196,7 +196,6 @@ static void *sample_vtbl[42] = {QueryInterface, AddRef, Release, [3 ... 40] = No
 typedef struct {
 	Object base;
 	MediaType type;
-	uint32_t channels, rate;
 	char path[];
 } SourceReader;
 
@@ -208,8 +207,6 @@ static HRESULT SetCurrentMediaType(SourceReader *r, uint32_t stream, uint32_t *r
 	    at(t, MF_MT_AUDIO_BITS_PER_SAMPLE)->d1 != 16)
 		return MF_E_INVALIDMEDIATYPE;
 	r->type = *t;
-	r->channels = at(t, MF_MT_AUDIO_NUM_CHANNELS)->d1;
-	r->rate = at(t, MF_MT_AUDIO_SAMPLES_PER_SECOND)->d1;
 	return 0;
 }
 
@@ -218,8 +215,9 @@ static HRESULT GetCurrentMediaType(SourceReader *r, uint32_t stream, MediaType *
 	*out = malloc(sizeof(MediaType));
 	**out = r->type;
 	(*out)->base.refs = 1;
-	at(*out, MF_MT_AUDIO_BLOCK_ALIGNMENT)->d1 = r->channels * 2;
-	at(*out, MF_MT_AUDIO_AVG_BYTES_PER_SECOND)->d1 = r->rate * r->channels * 2;
+	uint32_t block = at(*out, MF_MT_AUDIO_NUM_CHANNELS)->d1 * 2;
+	at(*out, MF_MT_AUDIO_BLOCK_ALIGNMENT)->d1 = block;
+	at(*out, MF_MT_AUDIO_AVG_BYTES_PER_SECOND)->d1 = at(*out, MF_MT_AUDIO_SAMPLES_PER_SECOND)->d1 * block;
 	return 0;
 }
 
@@ -231,7 +229,8 @@ static HRESULT ReadSample(SourceReader *r, uint32_t stream, uint32_t control, ui
 		char *command = malloc(4 * strlen(r->path) + 99), *p = stpcpy(command, "ffmpeg -nostdin -v error -i '");
 		for (char *c = r->path; *c; c++)
 			p = *c == '\'' ? stpcpy(p, "'\\''") : (*p = *c, p + 1);
-		sprintf(p, "' -f s16le -ac %u -ar %u -", r->channels, r->rate);
+		sprintf(p, "' -f s16le -ac %u -ar %u -", at(&r->type, MF_MT_AUDIO_NUM_CHANNELS)->d1,
+		at(&r->type, MF_MT_AUDIO_SAMPLES_PER_SECOND)->d1);
 		r->base.pipe = popen(command, "r");
 		free(command);
 	}
@@ -255,7 +254,7 @@ static void *source_reader_vtbl[10] = {QueryInterface, AddRef, Release, NotImple
 				       NotImplemented, GetCurrentMediaType, SetCurrentMediaType, NotImplemented, ReadSample};
 
 /* The URL, in UTF-16, is a path, a file:/// URL, or an ms-appx:/// URL into the app package's
- * folder, which is the current directory. */
+ * folder: the current directory. */
 HRESULT MFCreateSourceReaderFromURL(const uint16_t *url, void *attributes, SourceReader **out)
 {
 	size_t n = 0;
